@@ -1,0 +1,6 @@
+Imports System.Windows
+
+Partial Public Class App
+    Inherits Application
+
+End Class
