@@ -29,6 +29,7 @@ Public Class XMLReader
     Private sDevice As Device = New Device
     Private mCPU_Count As Integer
     Private mCpuIndex As Integer = 0
+    Private mReadingOverrides As Boolean = False
 
     Public Class SVD_Overrides
         ''' <summary>
@@ -80,6 +81,8 @@ Public Class XMLReader
         eTiny
         eMega
         eXMega
+        eAT90CAN
+        eAT90PWM
     End Enum
 
     Private Structure IDB_CPU_FILE_MAP
@@ -96,8 +99,8 @@ Public Class XMLReader
     ''' <summary>
     ''' Returns 1 when at least one cpu entry is read, and 0 when there are none or any exception
     ''' occurs. A load failure and a duplicate cpu name (SortedList.Add throws) both count as
-    ''' exceptions. mCPU_Count is set before entries are added, so after an exception it can exceed
-    ''' the number of mapped entries. Entries added before the failure stay in the list.
+    ''' exceptions. mCPU_Count is the number of mapped entries, also after an exception. Entries
+    ''' added before the failure stay in the list.
     ''' </summary>
     Public Function ReadCPUMappingFile(theMappingFile As String) As Integer
         Dim rv = 0
@@ -105,7 +108,6 @@ Public Class XMLReader
         Try
             xDoc.Load(theMappingFile)
             Dim nList As XmlNodeList = xDoc.SelectNodes("idb_cpus/cpu")
-            mCPU_Count = nList.Count
             If (nList.Count) > 0 Then
                 For Each oNode As XmlNode In nList
                     Dim thisCPUFile As New IDB_CPU_FILE_MAP
@@ -121,14 +123,205 @@ Public Class XMLReader
         Catch ex As Exception
 
         End Try
-
+        mCPU_Count = sCpuFileMapping.Count
 
         Return rv
     End Function
 
     ''' <summary>
-    ''' Unlike the string overload, this one does not change isHidden or fRenderAsBits on the
-    ''' device. It only records the override under the resolved names and rewrites the file. Indices
+    ''' Loads the device file of cpuName (FileFromName) from theFolder, which may also come as a
+    ''' file: URI, and then the override file beside it (the cpu name with ".ovd") when there is
+    ''' one. overrideVersion and overrideDescription describe the override file; where they are
+    ''' empty, the values that the override file holds are kept. Returns False when the device file
+    ''' is missing or malformed.
+    ''' </summary>
+    Public Function ReadCpuDescriptor(theFolder As String, cpuName As String, overrideVersion As String, overrideDescription As String) As Boolean
+        If theFolder.StartsWith("file:", StringComparison.OrdinalIgnoreCase) Then
+            theFolder = theFolder.Substring(5).TrimStart("/"c, "\"c)
+            If Not Path.IsPathRooted(theFolder) Then theFolder = Path.DirectorySeparatorChar & theFolder
+        End If
+        Dim xDoc As New XmlDocument
+        Try
+            xDoc.Load(Path.Combine(theFolder, FileFromName(cpuName)))
+            Dim oDevice As XmlNode = xDoc.SelectSingleNode("device")
+            sDevice = New Device
+            sDevice.Name = GetNodeValue(oDevice, "name")
+            sDevice.Description = GetNodeValue(oDevice, "description")
+            sDevice.Size = Get32BitValue(GetNodeValue(oDevice, "size"))
+            [Enum].TryParse("e" & GetNodeValue(oDevice, "family"), True, mFamily)
+            sDevice.ramSpace = ReadMemorySpace(oDevice.SelectSingleNode("memories/ram"))
+            sDevice.eepromSpace = ReadMemorySpace(oDevice.SelectSingleNode("memories/eeprom"))
+            sDevice.flashSpace = ReadMemorySpace(oDevice.SelectSingleNode("memories/flash"))
+
+            sDevice.Interfaces = New IDB_POD_INTERFACE_TYPE() {}
+            For Each oInterface As XmlNode In oDevice.SelectNodes("interfaces/interface")
+                Dim thisInterface As IDB_POD_INTERFACE_TYPE = IDB_POD_INTERFACE_TYPE.eInterface_Unknown
+                [Enum].TryParse("eInterface_" & oInterface.InnerText, True, thisInterface)
+                Append(sDevice.Interfaces, thisInterface)
+            Next
+
+            ' A derived peripheral copies one that comes before it in the file and takes its own
+            ' name, base address and, where it has one, description.
+            sDevice.Peripherals = New Peripheral() {}
+            For Each oPeri As XmlNode In oDevice.SelectNodes("peripherals/peripheral")
+                Dim thisPeri As New Peripheral
+                Dim derivedFrom As String = GetNodeAttribute(oPeri, "derivedFrom")
+                If derivedFrom <> "" Then
+                    CopyPeripheral(thisPeri, sDevice.Peripherals(FindThisPeripheral(derivedFrom)))
+                    If GetNodeValue(oPeri, "description") <> "" Then thisPeri.wcsDescription = GetNodeValue(oPeri, "description")
+                Else
+                    thisPeri.wcsDescription = GetNodeValue(oPeri, "description")
+                    thisPeri.dwSize = GetNodeNumber(oPeri, "size", sDevice.Size)
+                    thisPeri.dwAddressRange = GetNodeNumber(oPeri, "addressRange", 0)
+                    thisPeri.eAccess = GetAccessType(GetNodeAttribute(oPeri, "access"))
+                    thisPeri.sRegisters = ReadRegisters(oPeri, thisPeri.dwSize)
+                End If
+                thisPeri.wcsName = GetNodeValue(oPeri, "name")
+                thisPeri.dwBaseAddress = Get32BitValue(GetNodeValue(oPeri, "baseAddress"))
+                Append(sDevice.Peripherals, thisPeri)
+            Next
+            Array.Sort(sDevice.Peripherals, New SortPeripheralByAddress)
+
+            sDevice.FuseRegisters = New FuseRegister() {}
+            For Each oReg As XmlNode In oDevice.SelectNodes("fuses/register")
+                Dim thisReg As New FuseRegister
+                thisReg.wcsName = GetNodeValue(oReg, "name")
+                thisReg.dwOffset = GetNodeNumber(oReg, "offset", 0)
+                thisReg.oFuses = ReadFuses(oReg)
+                Append(sDevice.FuseRegisters, thisReg)
+            Next
+
+            sDevice.LockbitRegisters = New LockbitRegister() {}
+            For Each oReg As XmlNode In oDevice.SelectNodes("lockbits/register")
+                Dim thisReg As New LockbitRegister
+                thisReg.wcsName = GetNodeValue(oReg, "name")
+                thisReg.dwOffset = GetNodeNumber(oReg, "offset", 0)
+                thisReg.oLockbits = New Lockbit() {}
+                For Each aFuse As Fuse In ReadFuses(oReg)
+                    Append(thisReg.oLockbits, New Lockbit With {.wcsName = aFuse.wcsName, .wcsCaption = aFuse.wcsCaption,
+                           .strEnumeration = aFuse.strEnumeration, .dwMask = aFuse.dwMask, .eValues = aFuse.eValues})
+                Next
+                Append(sDevice.LockbitRegisters, thisReg)
+            Next
+
+            mOVD_Filename = Path.Combine(theFolder, cpuName & ".ovd")
+            mOVD_Version = overrideVersion
+            mOVD_Description = overrideDescription
+            mOverrides.Clear()
+            If File.Exists(mOVD_Filename) Then ReadOverrideFile()
+        Catch ex As Exception
+            Return False
+        End Try
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Applies what OutputOverrideFile wrote, through UpdateOverride, without writing the file again.
+    ''' </summary>
+    Private Sub ReadOverrideFile()
+        Dim oOVD As New XmlDocument
+        oOVD.Load(mOVD_Filename)
+        If mOVD_Version = "" Then mOVD_Version = GetNodeValue(oOVD, "device/version")
+        If mOVD_Description = "" Then mOVD_Description = GetNodeValue(oOVD, "device/description")
+        mReadingOverrides = True
+        Try
+            For Each oPeri As XmlNode In oOVD.SelectNodes("device/peripherals/peripheral")
+                Dim strPeri As String = GetNodeValue(oPeri, "name")
+                If GetNodeValue(oPeri, "HidePeripheral") <> "" Then
+                    UpdateOverride(strPeri, String.Empty, String.Empty, SVD_Overrides.eOverrides.HidePeripheral, True)
+                End If
+                For Each oReg As XmlNode In oPeri.SelectNodes("registers/register")
+                    For Each oField As XmlNode In oReg.SelectNodes("fields/field")
+                        If GetNodeValue(oField, "RenderAsBits") <> "" Then
+                            UpdateOverride(strPeri, GetNodeValue(oReg, "name"), GetNodeValue(oField, "name"), SVD_Overrides.eOverrides.RenderAsBits, True)
+                        End If
+                    Next
+                Next
+            Next
+        Finally
+            mReadingOverrides = False
+        End Try
+    End Sub
+
+    Private Function ReadMemorySpace(oNode As XmlNode) As MemorySpace
+        Dim thisSpace As New MemorySpace
+        thisSpace.startAddress = GetNodeNumber(oNode, "start", 0)
+        thisSpace.size = GetNodeNumber(oNode, "size", 0)
+        Return thisSpace
+    End Function
+
+    ''' <summary>
+    ''' A derived register copies one that comes before it in the same peripheral and takes its own
+    ''' name and offset.
+    ''' </summary>
+    Private Function ReadRegisters(oPeri As XmlNode, defaultSize As UInt32) As Reg()
+        Dim thisPeri As New Peripheral
+        thisPeri.sRegisters = New Reg() {}
+        For Each oReg As XmlNode In oPeri.SelectNodes("registers/register")
+            Dim thisReg As New Reg
+            Dim derivedFrom As String = GetNodeAttribute(oReg, "derivedFrom")
+            If derivedFrom <> "" Then
+                CopyRegister(thisReg, thisPeri.sRegisters(FindThisRegister(thisPeri, derivedFrom)))
+            Else
+                thisReg.wcsDescription = GetNodeValue(oReg, "description")
+                thisReg.eType = IDB_REG_TYPE.eIO_Type
+                thisReg.dwSize = GetNodeNumber(oReg, "size", defaultSize)
+                thisReg.eAccess = GetAccessType(GetNodeAttribute(oReg, "access"))
+                thisReg.sBits = New Field() {}
+                For Each oField As XmlNode In oReg.SelectNodes("fields/field")
+                    Dim thisField As New Field
+                    thisField.wcsName = GetNodeValue(oField, "name")
+                    thisField.wcsDescription = GetNodeValue(oField, "description")
+                    thisField.dwOffset = GetNodeNumber(oField, "bitOffset", 0)
+                    thisField.dwWidth = GetNodeNumber(oField, "bitWidth", 1)
+                    thisField.eAccess = GetAccessType(GetNodeAttribute(oField, "access"))
+                    Append(thisReg.sBits, thisField)
+                Next
+            End If
+            thisReg.wcsName = GetNodeValue(oReg, "name")
+            thisReg.dwAddressOffset = GetNodeNumber(oReg, "addressOffset", 0)
+            Append(thisPeri.sRegisters, thisReg)
+        Next
+        Return thisPeri.sRegisters
+    End Function
+
+    ''' <summary>
+    ''' A fuse without an enumeration keeps eValues as Nothing.
+    ''' </summary>
+    Private Function ReadFuses(oReg As XmlNode) As Fuse()
+        Dim theFuses As Fuse() = New Fuse() {}
+        For Each oFuse As XmlNode In oReg.SelectNodes("fuse")
+            Dim thisFuse As New Fuse
+            thisFuse.wcsName = GetNodeValue(oFuse, "name")
+            thisFuse.wcsCaption = GetNodeValue(oFuse, "caption")
+            thisFuse.dwMask = Get32BitValue(GetNodeValue(oFuse, "mask"))
+            Dim oEnumeration As XmlNode = oFuse.SelectSingleNode("enumeration")
+            If oEnumeration IsNot Nothing Then
+                thisFuse.strEnumeration = GetNodeAttribute(oEnumeration, "name")
+                thisFuse.eValues = New FuseEmum() {}
+                For Each oValue As XmlNode In oEnumeration.SelectNodes("value")
+                    Append(thisFuse.eValues, New FuseEmum With {.wcsName = GetNodeValue(oValue, "name"),
+                           .wcsCaption = GetNodeValue(oValue, "caption"), .dwValue = Get32BitValue(GetNodeValue(oValue, "value"))})
+                Next
+            End If
+            Append(theFuses, thisFuse)
+        Next
+        Return theFuses
+    End Function
+
+    Private Function GetNodeNumber(oNode As XmlNode, ID As String, defaultValue As UInt32) As UInt32
+        Dim text As String = GetNodeValue(oNode, ID)
+        If text = String.Empty Then Return defaultValue
+        Return Get32BitValue(text)
+    End Function
+
+    Private Shared Sub Append(Of T)(ByRef items As T(), item As T)
+        ReDim Preserve items(items.Length)
+        items(items.Length - 1) = item
+    End Sub
+
+    ''' <summary>
+    ''' Resolves the indices to names and applies the override as the string overload does. Indices
     ''' are zero-based.
     ''' </summary>
     Public Sub UpdateOverride(thisPeripheral As UInt32, thisRegister As UInt32, thisField As UInt32, thisOverride As SVD_Overrides.eOverrides, theOverrideValue As Object)
@@ -138,7 +331,7 @@ Public Class XMLReader
         Dim strPeri As String = getPeripheralName(p)
         Dim strReg As String = getRegisterName(p, r)
         Dim strField As String = getFieldName(p, r, f)
-        SaveOverride(thisOverride, theOverrideValue, strPeri, strReg, strField)
+        UpdateOverride(strPeri, strReg, strField, thisOverride, theOverrideValue)
     End Sub
 
     Public Sub UpdateOverride(thisPeripheral As String, _
@@ -475,9 +668,8 @@ Public Class XMLReader
     End Sub
 
     ''' <summary>
-    ''' False removes the key and does nothing if it is absent. True adds it, and SortedList.Add
-    ''' throws ArgumentException if the same key is already recorded. The override file is rewritten
-    ''' on every call.
+    ''' False removes the key and does nothing if it is absent. True records it, replacing an
+    ''' override already recorded under the same key. The override file is rewritten on every call.
     ''' </summary>
     Private Sub SaveOverride(theType As SVD_Overrides.eOverrides, theOverrideValue As Object, strPeripheral As String, strRegister As String, strField As String)
 
@@ -495,10 +687,10 @@ Public Class XMLReader
                 .theField = strField
                 .overrideType = theType
             End With
-            mOverrides.Add(thisKey, thisOverride)
+            mOverrides(thisKey) = thisOverride
         End If
 
-        OutputOverrideFile()
+        If Not mReadingOverrides Then OutputOverrideFile()
     End Sub
 
     ''' <summary>
