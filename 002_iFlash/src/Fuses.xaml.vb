@@ -123,6 +123,19 @@ Partial Public Class Fuses
         End Set
     End Property
 
+    ''' <summary>
+    ''' The byte at the control's offset takes the control's value under its mask. mUpdateByteOnly
+    ''' keeps the new byte from being pushed back to the controls as a target.
+    ''' </summary>
+    Private Sub HandleFuseChange(ByRef theFuseControl As FuseControl)
+        Dim iMask As UInt32 = theFuseControl.Mask
+        Dim theByte As UInt32 = (FuseByte(theFuseControl.Offset) And Not iMask) Or (theFuseControl.FuseValue And iMask)
+
+        mUpdateByteOnly = True
+        FuseByte(theFuseControl.Offset) = CByte(theByte)
+        mUpdateByteOnly = False
+    End Sub
+
     Private Sub HandleVerifyFailed(ByRef theFuseControl As FuseControl)
         ' One mismatching field marks the whole set as failed.
         mVerifyFailed = True

@@ -323,10 +323,8 @@ Partial Public Class MainWindow
         End If
 
         'Now write the eeprom.
-        If CBool(mPod.EraseEEPROM = checkEEPROMErase.IsChecked) Then
-        Else
-            If Not mPod.ProgramEEPROM(txtEEPROMFilename.Text, checkEEPROMVerify.IsChecked) Then
-            End If
+        mPod.EraseEEPROM = checkEEPROMErase.IsChecked
+        If Not mPod.ProgramEEPROM(txtEEPROMFilename.Text, checkEEPROMVerify.IsChecked) Then
         End If
 
         Return
