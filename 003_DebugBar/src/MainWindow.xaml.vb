@@ -73,7 +73,7 @@ Partial Public Class MainWindow
 
         ' Top is stored in X and Left in Y. MainWindow_Initialized reads them back the same way,
         ' so both places must change together.
-        Dim tmpTopLeft As New Drawing.Point(Top, Left)
+        Dim tmpTopLeft As New System.Drawing.Point(Top, Left)
         My.Settings.TopLeft = tmpTopLeft
         My.Settings.Width = Width
         My.Settings.Height = Height
@@ -92,7 +92,7 @@ Partial Public Class MainWindow
 
         ' A zero width or height means no bounds were saved yet, so the XAML defaults are kept.
         If (My.Settings.Width <> 0 And My.Settings.Height <> 0) Then
-            Dim tmpTopLeft As Drawing.Point = My.Settings.TopLeft
+            Dim tmpTopLeft As System.Drawing.Point = My.Settings.TopLeft
             Top = tmpTopLeft.X
             Left = tmpTopLeft.Y
             Width = My.Settings.Width
@@ -158,7 +158,7 @@ Partial Public Class MainWindow
     ''' </summary>
     Private Sub MonitorCodeblocks()
         While mKeepRunning
-            Threading.Thread.Sleep(500)
+            Thread.Sleep(500)
             Dim tmpProcesses() As Process
             tmpProcesses = Process.GetProcessesByName("Codeblocks")
             If tmpProcesses.Count = 0 Then

@@ -63,15 +63,15 @@ Partial Public Class PeripheralDisplay
                     ' fill in my link object
                     mMyLinkObject.DisplayControl = Me
                     mMyLinkObject.AddressLower = tmpBaseAddress
-                    ' The range treats the peripheral size as bits per register and ends
-                    ' inclusive: size 32, 4 registers and base &H40000000 give an upper address of
-                    ' &H4000000F.
-                    mMyLinkObject.AddressUpper = tmpBaseAddress + mDeviceDescription.getPeripheralSize(mMyIndex) / 8 * tmpCount - 1
+                    ' The range ends inclusive at the last byte of the highest register: a 32-bit
+                    ' register at offset &H14 from base &H48000000 gives &H48000017.
+                    mMyLinkObject.AddressUpper = tmpBaseAddress
 
                     ' With a count of zero nothing is added, so this block runs again on the next
                     ' check.
                     While tmpCount <> 0
                         Dim tmpRegister As New ioRegister(mDeviceDescription, mMyIndex, tmpBaseAddress, tmpIndex)
+                        mMyLinkObject.AddressUpper = Math.Max(mMyLinkObject.AddressUpper, tmpRegister.Address + mDeviceDescription.getRegisterSize(mMyIndex, tmpIndex) \ 8 - 1UI)
                         mRegisters.Add(tmpRegister)
                         tmpIndex += 1
                         tmpCount -= 1

@@ -110,9 +110,35 @@ Public Class ioRegister
 
         End Get
         Set(ByVal value As String)
-
+            Dispatcher.Invoke(Sub() DoSetValue(value))
         End Set
     End Property
+
+    ''' <summary>
+    ''' Takes the value in the number format and shows each field's bits in its control.
+    ''' </summary>
+    Private Sub DoSetValue(ByVal value As String)
+        Dim theValue As UInt32
+        If NumberFormat = register32Bit.NumberFormats.eDecimal Then
+            theValue = BitConverter.ToUInt32(BitConverter.GetBytes(Int32.Parse(value)), 0)
+        Else
+            Dim parseValue = value.ToLower
+            If parseValue.StartsWith("0x") Then parseValue = parseValue.Substring(2)
+            theValue = UInt32.Parse(parseValue, Globalization.NumberStyles.HexNumber)
+        End If
+        mValue = BitConverter.ToInt32(BitConverter.GetBytes(theValue), 0)
+
+        For Each oDisplayField As displayField In mFieldDisplayDescriptors.Values
+            Dim fieldValue As UInt32 = (theValue And Not oDisplayField.GetValueMask(False)) >> oDisplayField.fieldIndex
+            If TypeOf oDisplayField.displayObject Is PeripheralField Then
+                Dim oField As PeripheralField = oDisplayField.displayObject
+                oField.Value = If(oField.NumberFormat = register32Bit.NumberFormats.eDecimal, fieldValue.ToString, String.Format("0x{0:X}", fieldValue))
+            Else
+                Dim oBit As bitButton = oDisplayField.displayObject
+                oBit.State = If(fieldValue <> 0, bitButton.States.eTrue, bitButton.States.eFalse)
+            End If
+        Next
+    End Sub
 
     Public Property Address() As UInt32
         Get
