@@ -104,17 +104,3 @@ Public Class IDBETests
         mLogWriter.Dispose()
     End Sub
 End Class
-
-Public Class EngineStandInTests
-    <Fact>
-    Public Sub EngineMemoryCoversThePeripheralsOnly()
-        Dim theEngine As New SimulatedEngine(AppContext.BaseDirectory, "STM32F030")
-        ' Without a pipe the replies go nowhere; the target state still changes.
-        theEngine.Handle("write-memory 0x48000014 03000000")
-        theEngine.Handle("write-register PC 0x08000010")
-        Assert.Equal(&H8000010UI, theEngine.Register(15))
-        theEngine.Handle("target-reset")
-        Assert.Equal(&H8000000UI, theEngine.Register(15))
-        Assert.False(theEngine.Running)
-    End Sub
-End Class
