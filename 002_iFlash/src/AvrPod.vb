@@ -162,7 +162,7 @@ Public Class AvrPod
     Public Function ReadFuses(theFuses As Fuses) As Boolean
         If Not LoadFuseBytes(theFuses) Then Return False
         theFuses.FuseBytesRead = True
-        Return Done(True, "Read {0}", FuseMemory(theFuses))
+        Return Done("Read {0}", FuseMemory(theFuses))
     End Function
 
     ''' <summary>
@@ -178,7 +178,7 @@ Public Class AvrPod
             mTarget.Write(theMemory, theOffset, {theFuses.FuseByte(theOffset)})
         Next
         If verify Then Return VerifyFuses(theFuses)
-        Return Done(True, "Wrote {0}", theMemory)
+        Return Done("Wrote {0}", theMemory)
     End Function
 
     ''' <summary>
@@ -194,7 +194,7 @@ Public Class AvrPod
         Dim passed As Boolean = Not theFuses.VerfyFailed
         theFuses.RefreshOnFailed()
         If Not passed Then Return Fail(eErrors.IDBE_FailedToVerifyFuses)
-        Return Done(True, "Verified {0}", FuseMemory(theFuses))
+        Return Done("Verified {0}", FuseMemory(theFuses))
     End Function
 #End Region
 
@@ -296,7 +296,7 @@ Public Class AvrPod
         Dim theData(theCount - 1) As Byte
         Transfer(eOperations.eRead, theMemory, theAddress, theData)
         File.WriteAllBytes(theFile, theData)
-        Return Done(True, "Read {0} to " & theFile, theMemory)
+        Return Done("Read {0} to " & theFile, theMemory)
     End Function
 
     Private Function WriteFromFile(theMemory As SimulatedPod.MemoryTypes, theAddress As UInt32, theFile As String, verify As Boolean) As Boolean
@@ -305,7 +305,7 @@ Public Class AvrPod
         If theAddress + theData.Length > mTarget.Size(theMemory) Then Return Fail(eErrors.IDBE_AddressRangeInvalid)
         Transfer(eOperations.eWrite, theMemory, theAddress, theData)
         If verify Then Return VerifyFile(theMemory, theAddress, theFile)
-        Return Done(True, "Programmed {0} from " & theFile, theMemory)
+        Return Done("Programmed {0} from " & theFile, theMemory)
     End Function
 
     Private Function VerifyFile(theMemory As SimulatedPod.MemoryTypes, theAddress As UInt32, theFile As String) As Boolean
@@ -316,7 +316,7 @@ Public Class AvrPod
         If Not Transfer(eOperations.eVerify, theMemory, theAddress, theData) Then
             Return Fail(If(theMemory = SimulatedPod.MemoryTypes.EEPROM, eErrors.IDBE_FailedToVerifyEEPROM, eErrors.IDBE_FailedToVerifyFlash))
         End If
-        Return Done(True, "Verified {0} against " & theFile, theMemory)
+        Return Done("Verified {0} against " & theFile, theMemory)
     End Function
 
     ''' <summary>
@@ -341,10 +341,10 @@ Public Class AvrPod
         Return True
     End Function
 
-    Private Function Done(passed As Boolean, theFormat As String, theMemory As SimulatedPod.MemoryTypes) As Boolean
+    Private Function Done(theFormat As String, theMemory As SimulatedPod.MemoryTypes) As Boolean
         RaiseEvent StatusReport(String.Format(theFormat, theMemory))
-        RaiseEvent ProgressReport(eProgress.eDone, If(passed, 1UI, 0UI), 0, 0, eOperations.eRead)
-        Return passed
+        RaiseEvent ProgressReport(eProgress.eDone, 1, 0, 0, eOperations.eRead)
+        Return True
     End Function
 
     Private Function Failed(theError As eErrors) As eErrors

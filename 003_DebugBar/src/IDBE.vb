@@ -126,6 +126,14 @@ Public Class IDBE
         Log("IDBE> " & theLine)
         Dim theWords As String() = theLine.Split(" "c, StringSplitOptions.RemoveEmptyEntries)
         If theWords.Length = 0 Then Return
+        Try
+            HandleReply(theWords)
+        Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is IndexOutOfRangeException
+            Log("Unreadable line from IDBE: " & theLine)
+        End Try
+    End Sub
+
+    Private Sub HandleReply(ByVal theWords As String())
         Select Case theWords(0)
             Case "device"
                 If mShowsTarget Then ShowDevice(theWords(1))

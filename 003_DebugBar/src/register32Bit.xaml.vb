@@ -2,8 +2,7 @@ Imports System.ComponentModel
 Imports System.Windows.Input
 
 ''' <summary>
-''' One CPU register: its name and its value, shown in the number format and, with showBits, as bit
-''' buttons. Values from the target come in through Value, which marks the register as changed
+''' One CPU register: its name and its value, shown in hex and, with showBits, as bit buttons. Values from the target come in through Value, which marks the register as changed
 ''' when it differs; an edit by the user goes out as UpdateTargetRegister.
 ''' </summary>
 Partial Public Class register32Bit
@@ -21,7 +20,6 @@ Partial Public Class register32Bit
     Private mValue As UInt32 = 0
     Private mShowBits As Boolean
     Private mIsChanged As Boolean = False
-    Private mNumberFormat As NumberFormats = NumberFormats.eHex
     ''' <summary>
     ''' mBytes(n) holds bits 8n to 8n + 7.
     ''' </summary>
@@ -68,22 +66,11 @@ Partial Public Class register32Bit
         End Get
     End Property
 
-    Public Property NumberFormat As NumberFormats
-        Get
-            Return mNumberFormat
-        End Get
-        Set(value As NumberFormats)
-            mNumberFormat = value
-            ShowValue()
-        End Set
-    End Property
-
     ''' <summary>
     ''' Takes "0x" hex or decimal text; the setter can be called from any thread.
     ''' </summary>
     Public Property Value As String
         Get
-            If mNumberFormat = NumberFormats.eDecimal Then Return mValue.ToString()
             Return String.Format("0x{0:X8}", mValue)
         End Get
         Set(value As String)
