@@ -66,11 +66,15 @@ Public Class SimulatedEngine
                 theLine = mReader.ReadLine()
             End While
         Catch ex As IOException
+        Catch ex As ObjectDisposedException
         End Try
     End Sub
 
     Public Sub Disconnect()
-        mWriter.Dispose()
+        SyncLock mSendLock
+            mWriter.Dispose()
+            mWriter = Nothing
+        End SyncLock
     End Sub
 
     Private Sub Send(theLine As String)
