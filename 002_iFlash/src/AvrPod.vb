@@ -221,6 +221,14 @@ Public Class AvrPod
         Return If(theType = eFlashType.eUSerSignature, SimulatedPod.MemoryTypes.UserSignature, SimulatedPod.MemoryTypes.Flash)
     End Function
 
+    ''' <summary>
+    ''' Application and boot loader images go to TextStartAddress, a user signature to the start of
+    ''' its row.
+    ''' </summary>
+    Private Function FlashAddress(theType As eFlashType) As UInt32
+        Return If(theType = eFlashType.eUSerSignature, 0UI, TextStartAddress)
+    End Function
+
     Public Function ReadFlash(theFile As String, theType As eFlashType) As Boolean
         If mTarget Is Nothing Then Return Fail(eErrors.IDBE_PodNotConnected)
         Dim theStart As Integer = If(theType = eFlashType.eBootloader, ApplicationSize(), 0)
@@ -229,19 +237,16 @@ Public Class AvrPod
     End Function
 
     ''' <summary>
-    ''' Application and boot loader images go to TextStartAddress, a user signature to the start of
-    ''' its row. Erasing first uses EraseMode.
+    ''' Erasing first uses EraseMode.
     ''' </summary>
     Public Function ProgramFlash(theFile As String, eraseFirst As Boolean, verify As Boolean, theType As eFlashType) As Boolean
         If mTarget Is Nothing Then Return Fail(eErrors.IDBE_PodNotConnected)
         If eraseFirst AndAlso EraseAction(EraseMode, 0) <> eErrors.eOK Then Return False
-        Dim theAddress As UInt32 = If(theType = eFlashType.eUSerSignature, 0UI, TextStartAddress)
-        Return WriteFromFile(FlashMemory(theType), theAddress, theFile, verify)
+        Return WriteFromFile(FlashMemory(theType), FlashAddress(theType), theFile, verify)
     End Function
 
     Public Function VerifyFlash(theFile As String, theType As eFlashType) As Boolean
-        Dim theAddress As UInt32 = If(theType = eFlashType.eUSerSignature, 0UI, TextStartAddress)
-        Return VerifyFile(FlashMemory(theType), theAddress, theFile)
+        Return VerifyFile(FlashMemory(theType), FlashAddress(theType), theFile)
     End Function
 
     Public Function ReadEEPROM(theFile As String) As Boolean
@@ -299,20 +304,39 @@ Public Class AvrPod
         Return Done("Read {0} to " & theFile, theMemory)
     End Function
 
-    Private Function WriteFromFile(theMemory As SimulatedPod.MemoryTypes, theAddress As UInt32, theFile As String, verify As Boolean) As Boolean
-        If Not File.Exists(theFile) Then Return Fail(eErrors.IDBE_FileNotFound)
+    ''' <summary>
+    ''' The file's bytes, or Nothing after a failure report when the file is missing or does not
+    ''' fit in the memory from theAddress.
+    ''' </summary>
+    Private Function ReadImage(theMemory As SimulatedPod.MemoryTypes, theAddress As UInt32, theFile As String) As Byte()
+        If Not File.Exists(theFile) Then
+            Fail(eErrors.IDBE_FileNotFound)
+            Return Nothing
+        End If
         Dim theData As Byte() = File.ReadAllBytes(theFile)
-        If theAddress + theData.Length > mTarget.Size(theMemory) Then Return Fail(eErrors.IDBE_AddressRangeInvalid)
+        If theAddress + theData.Length > mTarget.Size(theMemory) Then
+            Fail(eErrors.IDBE_AddressRangeInvalid)
+            Return Nothing
+        End If
+        Return theData
+    End Function
+
+    Private Function WriteFromFile(theMemory As SimulatedPod.MemoryTypes, theAddress As UInt32, theFile As String, verify As Boolean) As Boolean
+        Dim theData As Byte() = ReadImage(theMemory, theAddress, theFile)
+        If theData Is Nothing Then Return False
         Transfer(eOperations.eWrite, theMemory, theAddress, theData)
-        If verify Then Return VerifyFile(theMemory, theAddress, theFile)
+        If verify Then Return CompareImage(theMemory, theAddress, theData, theFile)
         Return Done("Programmed {0} from " & theFile, theMemory)
     End Function
 
     Private Function VerifyFile(theMemory As SimulatedPod.MemoryTypes, theAddress As UInt32, theFile As String) As Boolean
         If mTarget Is Nothing Then Return Fail(eErrors.IDBE_PodNotConnected)
-        If Not File.Exists(theFile) Then Return Fail(eErrors.IDBE_FileNotFound)
-        Dim theData As Byte() = File.ReadAllBytes(theFile)
-        If theAddress + theData.Length > mTarget.Size(theMemory) Then Return Fail(eErrors.IDBE_AddressRangeInvalid)
+        Dim theData As Byte() = ReadImage(theMemory, theAddress, theFile)
+        If theData Is Nothing Then Return False
+        Return CompareImage(theMemory, theAddress, theData, theFile)
+    End Function
+
+    Private Function CompareImage(theMemory As SimulatedPod.MemoryTypes, theAddress As UInt32, theData As Byte(), theFile As String) As Boolean
         If Not Transfer(eOperations.eVerify, theMemory, theAddress, theData) Then
             Return Fail(If(theMemory = SimulatedPod.MemoryTypes.EEPROM, eErrors.IDBE_FailedToVerifyEEPROM, eErrors.IDBE_FailedToVerifyFlash))
         End If
