@@ -595,7 +595,7 @@ Public Class XMLReader
                     PeriOvrd.Add(xeHide)
                     foundPeriOverrides = True
                 End If
-                If (thisPeri.sRegisters.Count <> 0) Then
+                If (Not thisPeri.sRegisters Is Nothing) AndAlso (thisPeri.sRegisters.Count <> 0) Then
                     For Each thisReg As Reg In thisPeri.sRegisters
                         RegOvrd = New XElement("register")
                         RegOvrd.Add(New XElement("name", thisReg.wcsName))

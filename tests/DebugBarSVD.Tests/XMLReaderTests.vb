@@ -99,6 +99,15 @@ Public Class XMLReaderTests
         Dim third As New XMLReader
         Assert.True(third.ReadCpuDescriptor(folder, "STM32F030", "", ""))
         Assert.Equal({"TIM3-CCR1-CCR"}, third.PeripheralOverrides.Keys.ToArray())
+
+        ' A peripheral without a register array is written without its registers.
+        Dim device As New XMLReader.Device
+        third.getDeviceData(device)
+        device.Peripherals(third.getPeripheralIndexFromName("GPIOA")).sRegisters = Nothing
+        third.UpdateOverride("GPIOB", "", "", XMLReader.SVD_Overrides.eOverrides.HidePeripheral, True)
+        Dim fourth As New XMLReader
+        Assert.True(fourth.ReadCpuDescriptor(folder, "STM32F030", "", ""))
+        Assert.Equal({"GPIOB--", "TIM3-CCR1-CCR"}, fourth.PeripheralOverrides.Keys.ToArray())
     End Sub
 
     <Fact>
