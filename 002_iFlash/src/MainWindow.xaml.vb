@@ -570,6 +570,7 @@ Partial Public Class MainWindow
 
                 Return theError
             End If
+            mPodConnected = True
         End If
 
         If theError = AvrPod.eErrors.eOK Then
@@ -593,8 +594,8 @@ Partial Public Class MainWindow
 
     Private Delegate Sub DelegateShowPodConnectionState(theState As Boolean)
     ''' <summary>
-    ''' Besides the state icon, this reveals the memories pane and the global buttons that
-    ''' stand-alone mode hides.
+    ''' Besides the state icon, this reveals the memories pane that stand-alone mode hides, and
+    ''' enables the global buttons only while the pod is connected.
     ''' </summary>
     Private Sub DoShowPodConnectionState(theState As Boolean)
         Dim theResourceString As String
@@ -606,9 +607,9 @@ Partial Public Class MainWindow
         imgToolState.Source = New BitmapImage(New Uri(theResourceString, UriKind.RelativeOrAbsolute))
 
         scrollMemories.Visibility = Windows.Visibility.Visible
-        btnRead.IsEnabled = True
-        btnWrite.IsEnabled = True
-        btnVerify.IsEnabled = True
+        btnRead.IsEnabled = theState
+        btnWrite.IsEnabled = theState
+        btnVerify.IsEnabled = theState
     End Sub
     Private Sub ShowPodConnectionState(ByVal theState As Boolean)
         Dispatcher.Invoke(New DelegateShowPodConnectionState(AddressOf DoShowPodConnectionState),
@@ -878,76 +879,80 @@ Partial Public Class MainWindow
 
             ' Reset so that a file with no DevConfFlashOffset line leaves the offset at 0.
             lFlashStartOffset = 0
-            While theReader.Peek <> -1
+            ' The file is closed also when a value below fails to convert.
+            Try
+                While theReader.Peek <> -1
 
-                firstline = theReader.ReadLine()
+                    firstline = theReader.ReadLine()
 
-                ' Lines are "key=value". For example, "OutputDirectory=bin\Release" splits into
-                ' the key and "bin\Release". A value containing a second "=" keeps only the text
-                ' before it. A line without "=" matches no case, so it is skipped.
-                splitline = Split(firstline, "=")
-                Select Case splitline(0)
-                    Case "DebugSectionsPlaced"
-                    Case "BootOptTypeLoader"
-                        ' CBool accepts "True", "False" or a number. Any other text throws
-                        ' InvalidCastException.
-                        mIsBootLoader = CBool(splitline(1))
-                    Case "Debug_EEPROMprogramming"
-                        If splitline(1).ToLower.Contains("pragma eeprom") Then
-                            mEEPromAction = AvrPod.eEEPROMOptions.eProgramFromPragma
-                        Else
-                            mEEPromAction = AvrPod.eEEPROMOptions.eSaveEEPROM
-                        End If
-                    Case "DevConfFlashOffset"
-                        ' A non-numeric offset makes CUInt throw.
-                        lFlashStartOffset = CUInt(splitline(1))
-                    Case "OutputDirectory"
-                        theOutputFolder = splitline(1)
-                    Case "Debug_ATxmegaProtocol"
-                        ' Any value other than JTAG or PDI leaves mPodInterface unchanged.
-                        Select Case splitline(1)
-                            Case "JTAG"
-                                mPodInterface = AvrPod.eInterfaceType.Mode_JTagXMega
-                            Case "PDI"
-                                mPodInterface = AvrPod.eInterfaceType.Mode_PDIXMega
-                        End Select
-                    Case "DevConfDeviceName"
-                        mDeviceName = splitline(1)
-                        txtDevice.Text = mDeviceName
+                    ' Lines are "key=value". For example, "OutputDirectory=bin\Release" splits into
+                    ' the key and "bin\Release". A value containing a second "=" keeps only the text
+                    ' before it. A line without "=" matches no case, so it is skipped.
+                    splitline = Split(firstline, "=")
+                    Select Case splitline(0)
+                        Case "DebugSectionsPlaced"
+                        Case "BootOptTypeLoader"
+                            ' CBool accepts "True", "False" or a number. Any other text throws
+                            ' InvalidCastException.
+                            mIsBootLoader = CBool(splitline(1))
+                        Case "Debug_EEPROMprogramming"
+                            If splitline(1).ToLower.Contains("pragma eeprom") Then
+                                mEEPromAction = AvrPod.eEEPROMOptions.eProgramFromPragma
+                            Else
+                                mEEPromAction = AvrPod.eEEPROMOptions.eSaveEEPROM
+                            End If
+                        Case "DevConfFlashOffset"
+                            ' A non-numeric offset makes CUInt throw.
+                            lFlashStartOffset = CUInt(splitline(1))
+                        Case "OutputDirectory"
+                            theOutputFolder = splitline(1)
+                        Case "Debug_ATxmegaProtocol"
+                            ' Any value other than JTAG or PDI leaves mPodInterface unchanged.
+                            Select Case splitline(1)
+                                Case "JTAG"
+                                    mPodInterface = AvrPod.eInterfaceType.Mode_JTagXMega
+                                Case "PDI"
+                                    mPodInterface = AvrPod.eInterfaceType.Mode_PDIXMega
+                            End Select
+                        Case "DevConfDeviceName"
+                            mDeviceName = splitline(1)
+                            txtDevice.Text = mDeviceName
 
-                        mIsXMega = False
-                        ' Note the "atxm" prefix here against "atx" below: the xMega flag and the
-                        ' interface reset use different tests.
-                        If mDeviceName.ToLower.StartsWith("atxm") Then
-                            mIsXMega = True
-                            'This just forces us to start off using the xMega interface.
-                        End If
-                    Case "Debug_Pod"
-                        mPodType = splitline(1)
-                        txtTool.Text = mPodType
-                    Case "Debug_PodJTAGClockSpeed"
-                        ' Only these exact strings are recognised; "1.5 MHz" becomes 1500000. Any
-                        ' other text leaves the previous frequency, which is 0 on first load.
-                        Select Case splitline(1)
-                            Case "32 KHz"
-                                mJTAG_Frequency = 32000
-                            Case "100 KHz"
-                                mJTAG_Frequency = 100000
-                            Case "200 KHz"
-                                mJTAG_Frequency = 200000
-                            Case "250 KHz"
-                                mJTAG_Frequency = 250000
-                            Case "1 MHz"
-                                mJTAG_Frequency = 1000000
-                            Case "1.5 MHz"
-                                mJTAG_Frequency = 1500000
-                            Case "2 MHz"
-                                mJTAG_Frequency = 2000000
-                        End Select
-                End Select
+                            mIsXMega = False
+                            ' Note the "atxm" prefix here against "atx" below: the xMega flag and the
+                            ' interface reset use different tests.
+                            If mDeviceName.ToLower.StartsWith("atxm") Then
+                                mIsXMega = True
+                                'This just forces us to start off using the xMega interface.
+                            End If
+                        Case "Debug_Pod"
+                            mPodType = splitline(1)
+                            txtTool.Text = mPodType
+                        Case "Debug_PodJTAGClockSpeed"
+                            ' Only these exact strings are recognised; "1.5 MHz" becomes 1500000. Any
+                            ' other text leaves the previous frequency, which is 0 on first load.
+                            Select Case splitline(1)
+                                Case "32 KHz"
+                                    mJTAG_Frequency = 32000
+                                Case "100 KHz"
+                                    mJTAG_Frequency = 100000
+                                Case "200 KHz"
+                                    mJTAG_Frequency = 200000
+                                Case "250 KHz"
+                                    mJTAG_Frequency = 250000
+                                Case "1 MHz"
+                                    mJTAG_Frequency = 1000000
+                                Case "1.5 MHz"
+                                    mJTAG_Frequency = 1500000
+                                Case "2 MHz"
+                                    mJTAG_Frequency = 2000000
+                            End Select
+                    End Select
 
-            End While
-            theReader.Close()
+                End While
+            Finally
+                theReader.Close()
+            End Try
 
             Trace.WriteLine("Device name is " & mDeviceName)
             theResult = True
@@ -1273,7 +1278,9 @@ Partial Public Class MainWindow
 #End Region
 
     Private Sub MainWindow_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
-        ' The pod is shut down before the window settings are saved.
+        ' The reconnect poll stops first, then the pod is shut down before the window settings are
+        ' saved.
+        If mConnectionTimer IsNot Nothing Then mConnectionTimer.Dispose()
         mPod.ShutDown()
 
         My.Settings.ActiveTAB = tabControlMain.SelectedIndex
