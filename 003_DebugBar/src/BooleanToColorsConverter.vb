@@ -25,9 +25,8 @@ Public Class BooleanToColorsConverter
         Dim arg As String = parameter
         ' The value is converted late-bound, so a States value maps as 1 = True and 0 = False.
         Dim bValue As Boolean = value
-        ' ToLower runs before the mode check, so a Nothing parameter throws even in bit-button
-        ' mode.
-        arg = arg.ToLower
+        ' A missing parameter stays Nothing, which matches no name.
+        If arg IsNot Nothing Then arg = arg.ToLower
 
         If Me.mIsBitButton Then
 

@@ -140,12 +140,13 @@ Partial Public Class MainWindow
     Private Delegate Sub DelegateCloseMe()
 
     Private Sub CloseMe()
-        Dispatcher.Invoke(New DelegateCloseMe(AddressOf DoCloseMe))
+        Dispatcher.BeginInvoke(New DelegateCloseMe(AddressOf DoCloseMe))
     End Sub
 
     ''' <summary>
-    ''' WM_CLOSE is posted rather than calling Close here. CloseMe blocks the monitor thread in
-    ''' Dispatcher.Invoke, and Closing joins that thread, so a direct Close would deadlock.
+    ''' WM_CLOSE is posted rather than calling Close here. CloseMe queues this with
+    ''' Dispatcher.BeginInvoke and does not wait for it, so the monitor thread can end while
+    ''' Closing joins it.
     ''' </summary>
     Private Sub DoCloseMe()
         PostMessage(New System.Windows.Interop.WindowInteropHelper(Me).Handle.ToInt32(), WM_CLOSE, 0, 0)

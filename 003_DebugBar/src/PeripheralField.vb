@@ -47,14 +47,14 @@ Public Class PeripheralField
             End If
         End Get
         Set(ByVal aValue As String)
-            Dim oldValue As Int32 = mValue      ' Copy for quick comparison
+            Dim oldValue As UInt32 = mValue      ' Copy for quick comparison
             If NumberFormat = register32Bit.NumberFormats.eDecimal Then
-                mValue = Int32.Parse(aValue, Globalization.NumberStyles.Integer)
+                mValue = UInt32.Parse(aValue, Globalization.NumberStyles.Integer)
             Else
                 Dim parseValue = aValue.ToLower
                 ' NumberStyles.HexNumber does not accept a "0x" prefix, so it is stripped first.
                 If parseValue.StartsWith("0x") Then parseValue = parseValue.Substring(2)
-                mValue = Int32.Parse(parseValue, Globalization.NumberStyles.HexNumber)
+                mValue = UInt32.Parse(parseValue, Globalization.NumberStyles.HexNumber)
             End If
             ' Events fire only on a real change, so rewriting the same value stays silent.
             If mValue <> oldValue Then
@@ -92,26 +92,30 @@ Public Class PeripheralField
         RaiseEvent PropertyChanged(Me, New Global.System.ComponentModel.PropertyChangedEventArgs(theValue))
     End Sub
 
-    Private Function ConvertFieldValue(theValue As String) As UInt32
+    ''' <summary>
+    ''' Text that is no unsigned 32-bit number, such as "12x" or nine hex digits, gives Nothing.
+    ''' </summary>
+    Private Function ConvertFieldValue(theValue As String) As UInt32?
+        Dim theResult As UInt32 = 0
         If NumberFormat = register32Bit.NumberFormats.eDecimal Then
-            Return Int32.Parse(theValue, Globalization.NumberStyles.Integer)
+            If Not UInt32.TryParse(theValue, Globalization.NumberStyles.Integer, CultureInfo.CurrentCulture, theResult) Then Return Nothing
         Else
             Dim parseValue = theValue.ToLower
             If parseValue.StartsWith("0x") Then parseValue = parseValue.Substring(2)
             ' A bare "0x" leaves nothing to parse and counts as 0.
             If parseValue <> "" Then
-                Return Int32.Parse(parseValue, Globalization.NumberStyles.HexNumber)
+                If Not UInt32.TryParse(parseValue, Globalization.NumberStyles.HexNumber, CultureInfo.CurrentCulture, theResult) Then Return Nothing
             End If
         End If
-        Return 0
+        Return theResult
     End Function
 
     Private Sub HandleFieldChanges(sender As Object, e As TextChangedEventArgs)
-        ' Empty text keeps the last value instead of resetting it to 0.
+        ' Empty text, or text that is no number, keeps the last value instead of resetting it to 0.
         If sender.Text <> "" Then
             Dim newValue = ConvertFieldValue(sender.Text)
-            If newValue <> mValue Then
-                mValue = newValue
+            If newValue.HasValue AndAlso newValue.Value <> mValue Then
+                mValue = newValue.Value
                 RaiseEvent OnValueChanged(Me, mValue)
             End If
         End If
@@ -138,8 +142,8 @@ Public Class PeripheralField
             ' DisplayField must be assigned before any typing reaches this check.
             Dim maxValue = mDisplayField.GetValueMask(True)
             Dim textValue = ConvertFieldValue(fieldValue)
-            ' Reject the keystroke when the candidate value shares any set bit with the mask.
-            If textValue And maxValue Then
+            ' Reject the keystroke when the candidate is no number or shares any set bit with the mask.
+            If Not textValue.HasValue OrElse (textValue.Value And maxValue) Then
                 e.Handled = True
             Else
                 e.Handled = False

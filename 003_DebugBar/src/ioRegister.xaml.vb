@@ -190,13 +190,11 @@ Public Class ioRegister
 
         gridTemp.Children.Add(oDisplayField.displayObject)
 
-        ' The field's grid has already been chosen above, so this only resets the column and trims
-        ' the span.
+        ' A field that runs past bit 0 of this row is trimmed to the columns left in the row, so
+        ' the control stays over its own top bits.
         If (fieldWidth + gridColumn) > 8 Then
 
-            fieldWidth -= (8 - gridColumn)
-            gridColumn = 0
-            gridRow += 1
+            fieldWidth = 8 - gridColumn
 
         End If
 
@@ -236,6 +234,8 @@ Public Class ioRegister
         Dim cellPosY As Integer
 
         txtDisplayName.Text = displayName
+        mDisplayName = displayName
+        mKey = Key
 
         If mFieldDisplayDescriptors Is Nothing Then
             mFieldDisplayDescriptors = New SortedList(Of Integer, displayField)
@@ -287,7 +287,7 @@ Public Class ioRegister
                     cellPosY = 7 - (bitsRemaining Mod 8)
                     cellPosX = 3 - (bitsRemaining \ 8)
 
-                    oField.Value = "5"
+                    oField.Value = "0"
                     oField.ToolTip = mDeviceDescription.getFieldName(mMyPeripheralIndex, mMyIndex, m)
 
                     oField.BorderBrush = Brushes.White
