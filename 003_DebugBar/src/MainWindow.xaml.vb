@@ -1,4 +1,4 @@
-Imports SVDReader
+Imports DebugBar.SVD
 Imports System.Threading
 Imports System.IO.Pipes
 Imports System.Runtime.InteropServices

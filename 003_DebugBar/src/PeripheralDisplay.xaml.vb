@@ -1,4 +1,4 @@
-Imports SVDReader
+Imports DebugBar.SVD
 Imports System.Collections.ObjectModel
 Imports System.Windows
 Imports System.Windows.Controls
