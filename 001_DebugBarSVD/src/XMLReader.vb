@@ -325,12 +325,9 @@ Public Class XMLReader
     ''' are zero-based.
     ''' </summary>
     Public Sub UpdateOverride(thisPeripheral As UInt32, thisRegister As UInt32, thisField As UInt32, thisOverride As SVD_Overrides.eOverrides, theOverrideValue As Object)
-        Dim f As UInt32 = thisField
-        Dim r As UInt32 = thisRegister
-        Dim p As UInt32 = thisPeripheral
-        Dim strPeri As String = getPeripheralName(p)
-        Dim strReg As String = getRegisterName(p, r)
-        Dim strField As String = getFieldName(p, r, f)
+        Dim strPeri As String = getPeripheralName(thisPeripheral)
+        Dim strReg As String = getRegisterName(thisPeripheral, thisRegister)
+        Dim strField As String = getFieldName(thisPeripheral, thisRegister, thisField)
         UpdateOverride(strPeri, strReg, strField, thisOverride, theOverrideValue)
     End Sub
 
@@ -713,12 +710,12 @@ Public Class XMLReader
         ' first check lower case input string
         input = input.ToLower()
         ' check for 0x type value
-        If (input.StartsWith(("0x"))) Then
-            pos = input.IndexOf(("x"))
+        If (input.StartsWith("0x")) Then
+            pos = input.IndexOf("x")
             rv = UInt32.Parse(input.Substring(pos + 1), Globalization.NumberStyles.HexNumber)
         Else
             ' check for #FFFFFFFF type value
-            If (input.StartsWith(("#"))) Then
+            If (input.StartsWith("#")) Then
                 ' Scans from the last character to the first. Each character whose Val is non-zero
                 ' sets bit (i-1). Example: "#101" gives bit 0 and bit 2, so 5. The leading "#"
                 ' evaluates to 0 and adds nothing. The loop bound is fixed when the loop starts,
@@ -728,7 +725,7 @@ Public Class XMLReader
                     ch = CInt(Val(Mid(input, length, 1)))
                     length = length - 1
                     ' check bit set, if so set output BIT
-                    If (ch <> "0") Then
+                    If (ch <> 0) Then
                         rv = CUInt(rv + Pow(2, (i - 1)))
                     End If
                 Next
@@ -790,9 +787,8 @@ Public Class XMLReader
     ''' </summary>
     Private Function FindThisPeripheral(name As String) As UInt32
 
-        Dim Count As Integer = Nothing
+        Dim Count As Integer = sDevice.Peripherals.Count
         FindThisPeripheral = UInt32.MaxValue
-        Count = sDevice.Peripherals.Count
         If Count <> 0 Then
             For n As Integer = 0 To (Count - 1)
                 If sDevice.Peripherals(n).wcsName = name Then
@@ -809,9 +805,8 @@ Public Class XMLReader
     ''' </summary>
     Private Function FindThisRegister(thisPeripheral As Peripheral, registerName As String) As UInt32
 
-        Dim Count As Integer = Nothing
+        Dim Count As Integer = thisPeripheral.sRegisters.Count
         FindThisRegister = UInt32.MaxValue
-        Count = thisPeripheral.sRegisters.Count
         If Count <> 0 Then
             For n As Integer = 0 To (Count - 1)
                 If (thisPeripheral.sRegisters(n).wcsName = registerName) Then
@@ -1033,7 +1028,7 @@ Public Class XMLReader
     Public ReadOnly Property PeripheralCount As UInt32
         Get
             If (sDevice.Peripherals Is Nothing) Then
-                Return CUInt(0)
+                Return 0
             Else
                 Return CUInt(sDevice.Peripherals.Count)
             End If
