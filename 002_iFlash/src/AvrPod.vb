@@ -42,7 +42,7 @@ Public Class AvrPod
     Public Enum eFlashType
         eApplication = 0
         eBootloader
-        eUSerSignature
+        eUserSignature
     End Enum
 
     Public Enum ErasureModes
@@ -186,12 +186,12 @@ Public Class AvrPod
     ''' the values. After a failure the controls give their values back to the bytes.
     ''' </summary>
     Public Function VerifyFuses(theFuses As Fuses) As Boolean
-        theFuses.VerfyFailed = False
+        theFuses.VerifyFailed = False
         theFuses.VerifyMode = True
         Dim loaded As Boolean = LoadFuseBytes(theFuses)
         theFuses.VerifyMode = False
         If Not loaded Then Return False
-        Dim passed As Boolean = Not theFuses.VerfyFailed
+        Dim passed As Boolean = Not theFuses.VerifyFailed
         theFuses.RefreshOnFailed()
         If Not passed Then Return Fail(eErrors.IDBE_FailedToVerifyFuses)
         Return Done("Verified {0}", FuseMemory(theFuses))
@@ -218,7 +218,7 @@ Public Class AvrPod
     End Function
 
     Private Function FlashMemory(theType As eFlashType) As SimulatedPod.MemoryTypes
-        Return If(theType = eFlashType.eUSerSignature, SimulatedPod.MemoryTypes.UserSignature, SimulatedPod.MemoryTypes.Flash)
+        Return If(theType = eFlashType.eUserSignature, SimulatedPod.MemoryTypes.UserSignature, SimulatedPod.MemoryTypes.Flash)
     End Function
 
     ''' <summary>
@@ -226,7 +226,7 @@ Public Class AvrPod
     ''' its row.
     ''' </summary>
     Private Function FlashAddress(theType As eFlashType) As UInt32
-        Return If(theType = eFlashType.eUSerSignature, 0UI, TextStartAddress)
+        Return If(theType = eFlashType.eUserSignature, 0UI, TextStartAddress)
     End Function
 
     Public Function ReadFlash(theFile As String, theType As eFlashType) As Boolean

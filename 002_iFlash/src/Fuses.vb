@@ -33,7 +33,7 @@ Partial Public Class Fuses
     End Sub
 
     Public Sub RefreshOnFailed()
-        ' The flag is set by any control's mismatch and is only cleared through VerfyFailed, so
+        ' The flag is set by any control's mismatch and is only cleared through VerifyFailed, so
         ' refreshes continue until then.
         If (mVerifyFailed = True) Then
             For Each x As FuseControl In Me
@@ -114,7 +114,7 @@ Partial Public Class Fuses
         End Set
     End Property
 
-    Public Property VerfyFailed As Boolean
+    Public Property VerifyFailed As Boolean
         Get
             Return (mVerifyFailed)
         End Get

@@ -227,13 +227,13 @@ Partial Public Class MainWindow
             Return
         End If
 
-        Dim theflashType As AvrPod.eFlashType = AvrPod.eFlashType.eApplication
+        Dim theFlashType As AvrPod.eFlashType = AvrPod.eFlashType.eApplication
 
         If mIsXMega Then
             mPod.xMega = True
 
             If mIsBootLoader Then
-                theflashType = AvrPod.eFlashType.eBootloader
+                theFlashType = AvrPod.eFlashType.eBootloader
 
                 mPod.EraseMode = AvrPod.ErasureModes.eBootSection
                 mPod.BootLoader = True
@@ -244,7 +244,7 @@ Partial Public Class MainWindow
             mPod.xMega = False
         End If
 
-        If Not mPod.VerifyFlash(txtFlashFilename.Text, theflashType) Then
+        If Not mPod.VerifyFlash(txtFlashFilename.Text, theFlashType) Then
         End If
 
         Return
@@ -256,7 +256,7 @@ Partial Public Class MainWindow
             Return
         End If
 
-        If Not mPod.ReadFlash(txtUserSignature.Text, AvrPod.eFlashType.eUSerSignature) Then
+        If Not mPod.ReadFlash(txtUserSignature.Text, AvrPod.eFlashType.eUserSignature) Then
         End If
 
         Return
@@ -277,7 +277,7 @@ Partial Public Class MainWindow
         If Not mPod.ProgramFlash(txtUserSignature.Text,
                                  checkUserSignatureErase.IsChecked.Value,
                                  checkUserSignatureVerify.IsChecked.Value,
-                                 AvrPod.eFlashType.eUSerSignature) Then
+                                 AvrPod.eFlashType.eUserSignature) Then
         End If
 
 
@@ -294,7 +294,7 @@ Partial Public Class MainWindow
             Return
         End If
 
-        If Not mPod.VerifyFlash(txtUserSignature.Text, AvrPod.eFlashType.eUSerSignature) Then
+        If Not mPod.VerifyFlash(txtUserSignature.Text, AvrPod.eFlashType.eUserSignature) Then
         End If
 
         Return
@@ -423,9 +423,6 @@ Partial Public Class MainWindow
     ''' layout.
     ''' </summary>
     Private Sub OnTabControlMain_SelectionChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs)
-        Dim tc As TabControl
-
-        tc = CType(sender, TabControl)
         If tabMemories.IsSelected Then
             btnRead.Visibility = Windows.Visibility.Hidden
             btnWrite.Visibility = Windows.Visibility.Hidden

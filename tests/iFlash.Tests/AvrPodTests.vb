@@ -120,10 +120,10 @@ Public Class AvrPodTests
         Assert.Equal(data, eeprom.Take(300).ToArray())
         Assert.Equal(CByte(0), eeprom(400))
 
-        Assert.True(mPod.ProgramFlash(dataFile, True, True, AvrPod.eFlashType.eUSerSignature))
-        Assert.True(mPod.ReadFlash(readFile, AvrPod.eFlashType.eUSerSignature))
+        Assert.True(mPod.ProgramFlash(dataFile, True, True, AvrPod.eFlashType.eUserSignature))
+        Assert.True(mPod.ReadFlash(readFile, AvrPod.eFlashType.eUserSignature))
         Assert.Equal(512, File.ReadAllBytes(readFile).Length)
-        Assert.False(mPod.ProgramFlash(TempFile(New Byte(600) {}), False, False, AvrPod.eFlashType.eUSerSignature))
+        Assert.False(mPod.ProgramFlash(TempFile(New Byte(600) {}), False, False, AvrPod.eFlashType.eUserSignature))
     End Sub
 End Class
 
