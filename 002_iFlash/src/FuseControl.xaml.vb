@@ -59,13 +59,13 @@ Public Class FuseControl
     Private mTargetValue As Integer = -1
 
     Public Sub Add(ByVal strName As String, ByVal iValue As UInt32)
-        Dim mNameValuePair As New NameValuePair
+        Dim theItem As New NameValuePair
 
 
-        mNameValuePair.Name = strName
-        mNameValuePair.Value = iValue
+        theItem.Name = strName
+        theItem.Value = iValue
 
-        cmboSelector.Items.Add(mNameValuePair)
+        cmboSelector.Items.Add(theItem)
 
         ' The first option added becomes the default selection and value.
         If (cmboSelector.Items.Count = 1) Then
@@ -98,9 +98,9 @@ Public Class FuseControl
                 End If
             Case eControlType.eComboBox
                 If (cmboSelector.SelectedIndex <> -1) Then
-                    Dim mValue As NameValuePair = cmboSelector.Items(cmboSelector.SelectedIndex)
+                    Dim theItem As NameValuePair = cmboSelector.Items(cmboSelector.SelectedIndex)
 
-                    FuseValue = mValue.Value
+                    FuseValue = theItem.Value
                 End If
             Case eControlType.eTextBox
 
@@ -202,25 +202,25 @@ Public Class FuseControl
         Set(ByVal value As UInt32)
             mMask = value
 
-            Dim mMaskWalk As UInt32 = value
+            Dim maskWalk As UInt32 = value
 
             ' The mask must be non-zero. The shift counts the trailing zero bits and the width
             ' counts the run of ones above them. For example, &H30 gives shift 4 and width 2, and
             ' only the lowest run of ones is counted.
             mShiftValue = 0
 
-            While ((mMaskWalk And 1) = 0)
+            While ((maskWalk And 1) = 0)
                 mShiftValue += 1
-                mMaskWalk >>= 1
+                maskWalk >>= 1
             End While
 
             mWidth = 0
-            mMaskWalk = mMask
-            mMaskWalk >>= mShiftValue
+            maskWalk = mMask
+            maskWalk >>= mShiftValue
 
-            While ((mMaskWalk And 1) <> 0)
+            While ((maskWalk And 1) <> 0)
                 mWidth += 1
-                mMaskWalk >>= 1
+                maskWalk >>= 1
             End While
         End Set
     End Property
@@ -294,15 +294,15 @@ Public Class FuseControl
         Const cRed As String = "pack://application:,,,/Images/bullet_ball_glass_red.png"
         Const cYellow As String = "pack://application:,,,/Images/bullet_ball_glass_yellow.png"
 
-        Dim mImage As String
+        Dim theImage As String
 
         ' An unknown target shows yellow whatever the value is.
         If (mTargetValue = -1) Then
-            mImage = cYellow
+            theImage = cYellow
         ElseIf (mTargetValue = mValue) Then
-            mImage = cGreen
+            theImage = cGreen
         Else
-            mImage = cRed
+            theImage = cRed
 
             ' A mismatch counts as a verify failure only in verify mode. Otherwise it just shows
             ' red.
@@ -311,16 +311,16 @@ Public Class FuseControl
             End If
         End If
 
-        imgState.Source = New System.Windows.Media.Imaging.BitmapImage(New Uri(mImage, UriKind.RelativeOrAbsolute))
+        imgState.Source = New System.Windows.Media.Imaging.BitmapImage(New Uri(theImage, UriKind.RelativeOrAbsolute))
     End Sub
 
 
     Private Sub cmboSelector_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs) Handles cmboSelector.SelectionChanged
         If (cmboSelector.SelectedIndex <> -1) Then
-            Dim mValue As NameValuePair = cmboSelector.Items(cmboSelector.SelectedIndex)
+            Dim theItem As NameValuePair = cmboSelector.Items(cmboSelector.SelectedIndex)
 
 
-            FuseValue = mValue.Value
+            FuseValue = theItem.Value
 
             RaiseEvent FuseChanged(Me)
         End If
@@ -359,18 +359,18 @@ Public Class FuseControl
 
     Private Sub txtValue_TextChanged(sender As Object, e As System.Windows.Controls.TextChangedEventArgs) Handles txtValue.TextChanged
         If (mSuppressUpdates = False) Then
-            Dim mControl As TextBox = sender
+            Dim theTextBox As TextBox = sender
 
 
             ' Empty text is ignored, so clearing the box gives no warning.
-            If (mControl.Text <> "") Then
+            If (theTextBox.Text <> "") Then
                 'Check to see if this is a number
-                If (mControl.Text.Length <= 2) Then
+                If (theTextBox.Text.Length <= 2) Then
                     Try
                         Dim theValue As Byte
 
 
-                        theValue = Byte.Parse(mControl.Text, System.Globalization.NumberStyles.HexNumber)
+                        theValue = Byte.Parse(theTextBox.Text, System.Globalization.NumberStyles.HexNumber)
 
                         FuseValue = theValue
 
