@@ -10,10 +10,10 @@ Public Class ioRegister
 
     Dim mNumberFormat As register32Bit.NumberFormats = register32Bit.NumberFormats.eHex
     ''' <summary>
-    ''' Nothing for an Integer is 0. The value is kept signed, and its raw bits are reinterpreted as
-    ''' UInt32 through BitConverter when fields are merged.
+    ''' The value is kept signed, and its raw bits are reinterpreted as UInt32 through BitConverter
+    ''' when fields are merged.
     ''' </summary>
-    Dim mValue As Integer = Nothing
+    Dim mValue As Integer
     Dim mAddress As UInt32 = &HFFFFFFFFUI
     Dim mDisplayName As String = "Default Name"
     Dim mKey As String
@@ -70,7 +70,7 @@ Public Class ioRegister
         ' This call is required by the designer.
         InitializeComponent()
 
-        Dim registerBits As Integer
+        Dim registerBytes As Integer
         Dim displayName As String
 
         mMyIndex = myIndex
@@ -80,10 +80,10 @@ Public Class ioRegister
         mAddress = peripheralBaseAddress + mDeviceDescription.getRegisterAddressOffset(peripheralIndex, myIndex)
 
         displayName = deviceDescription.getRegisterName(peripheralIndex, mMyIndex)
-        ' Byte count, not bits; Init does not read it.
-        registerBits = deviceDescription.getRegisterSize(peripheralIndex, mMyIndex) / 8
+        ' Init does not read the byte count.
+        registerBytes = deviceDescription.getRegisterSize(peripheralIndex, mMyIndex) / 8
 
-        Init(displayName, registerBits, displayName)
+        Init(displayName, registerBytes, displayName)
 
     End Sub
 
@@ -169,7 +169,7 @@ Public Class ioRegister
 
     ''' <summary>
     ''' gridColumn is the bit column (0 is the highest bit of the byte) and gridRow picks grid0 to
-    ''' grid3; callers pass cellPosY and cellPosX in that order.
+    ''' grid3.
     ''' </summary>
     Private Sub AddControlToDisplay(ByVal oDisplayField As displayField, ByVal fieldWidth As Integer, ByVal gridColumn As Integer, ByVal gridRow As Integer, ByRef ctrlIndex As Integer)
 
@@ -220,7 +220,7 @@ Public Class ioRegister
 
     End Sub
 
-    Private Sub Init(ByVal displayName As String, ByVal registerCount As Integer, ByVal Key As String)
+    Private Sub Init(ByVal displayName As String, ByVal registerBytes As Integer, ByVal Key As String)
 
         Dim ctrlIndex As Integer = 0
 
@@ -230,8 +230,8 @@ Public Class ioRegister
         Dim registerAccessType As SVD.XMLReader.IDB_ACCESS_TYPE
         Dim bitButtonAttributes As bitButton.Attributes
 
-        Dim cellPosX As Integer
-        Dim cellPosY As Integer
+        Dim cellRow As Integer
+        Dim cellColumn As Integer
 
         txtDisplayName.Text = displayName
         mDisplayName = displayName
@@ -250,8 +250,8 @@ Public Class ioRegister
             bitButtonAttributes = bitButton.Attributes.eReserved
             ' Maps a bit position to the grid. For example, bit 10 gives column 7 - 2 = 5 and row
             ' 3 - 1 = 2, which is the 15-8 grid.
-            cellPosY = 7 - (bitFieldIndex Mod 8)
-            cellPosX = 3 - (bitFieldIndex \ 8)
+            cellColumn = 7 - (bitFieldIndex Mod 8)
+            cellRow = 3 - (bitFieldIndex \ 8)
 
             Select Case registerAccessType
                 Case 1, 2 ' DB_ACCESS_WO, DB_ACCESS_WOS      Write-only bits
@@ -271,7 +271,7 @@ Public Class ioRegister
 
                 If Not mDeviceDescription.getFieldRenderAsBits(mMyPeripheralIndex, mMyIndex, m) Then
 
-                    ' Create the tet box for eteh value of the bit field
+                    ' Create the text box for the value of the bit field
                     Dim oField As New PeripheralField
                     oField.Name = String.Format("txtField{0}", ctrlIndex)
 
@@ -283,9 +283,9 @@ Public Class ioRegister
                     ' The box is anchored at its most significant bit so that it spans rightward
                     ' toward lower bits. For example, offset 4 with width 3 has its top bit 6,
                     ' giving column 1 in row 3.
-                    Dim bitsRemaining As Integer = (bitFieldIndex + bitFieldWidth) - 1
-                    cellPosY = 7 - (bitsRemaining Mod 8)
-                    cellPosX = 3 - (bitsRemaining \ 8)
+                    Dim topBit As Integer = (bitFieldIndex + bitFieldWidth) - 1
+                    cellColumn = 7 - (topBit Mod 8)
+                    cellRow = 3 - (topBit \ 8)
 
                     oField.Value = "0"
                     oField.ToolTip = mDeviceDescription.getFieldName(mMyPeripheralIndex, mMyIndex, m)
@@ -293,7 +293,7 @@ Public Class ioRegister
                     oField.BorderBrush = Brushes.White
                     oField.Background = Brushes.LightGray
 
-                    AddControlToDisplay(oDisplayField, bitFieldWidth, cellPosY, cellPosX, ctrlIndex)
+                    AddControlToDisplay(oDisplayField, bitFieldWidth, cellColumn, cellRow, ctrlIndex)
 
                 Else
 
@@ -322,23 +322,23 @@ Public Class ioRegister
 
                         End With
 
-                        AddControlToDisplay(oDisplayField, 1, cellPosY, cellPosX, ctrlIndex)
+                        AddControlToDisplay(oDisplayField, 1, cellColumn, cellRow, ctrlIndex)
 
                         If j <> 0 Then
                             oDisplayField = New displayField
-                            ' which bit if actualy displaying in this case
+                            ' which bit is actually displayed in this case
                             bitFieldIndex = bitFieldIndex + 1
 
                         End If
 
                         'shift UI grid position
-                        If cellPosY <> 0 Then
-                            cellPosY = cellPosY - 1
+                        If cellColumn <> 0 Then
+                            cellColumn = cellColumn - 1
                         Else
-                            cellPosY = 7
+                            cellColumn = 7
                             ' Moving past column 0 continues at column 7 of the row above, which
                             ' holds the next higher byte.
-                            cellPosX = cellPosX - 1
+                            cellRow = cellRow - 1
                         End If
 
                     Next
@@ -363,7 +363,7 @@ Public Class ioRegister
 
                 End With
 
-                AddControlToDisplay(oDisplayField, bitFieldWidth, cellPosY, cellPosX, ctrlIndex)
+                AddControlToDisplay(oDisplayField, bitFieldWidth, cellColumn, cellRow, ctrlIndex)
 
             End If
 
@@ -377,7 +377,7 @@ Public Class ioRegister
     ''' </summary>
     Private Sub HandleFieldChanges(ByRef theField As PeripheralField, ByVal theValue As UInt32)
 
-        ' Get a mask of then bits occupied by the value shifted it into place
+        ' Get a mask of the bits occupied by the value shifted into place
         Dim theMask As UInt32 = theField.DisplayField.GetValueMask(False)
 
         ' Shift the value into place in the register
@@ -386,7 +386,7 @@ Public Class ioRegister
         ' Get the uint32 sized value
         Dim thisValue As UInt32 = BitConverter.ToUInt32(BitConverter.GetBytes(mValue), 0)
 
-        ' Mask the register bits corressponding to this field
+        ' Mask the register bits corresponding to this field
         thisValue = thisValue And theMask
 
         ' Or in the new bits - Hence masking 0's out the old value 
