@@ -73,8 +73,7 @@ Partial Public Class MainWindow
 
         ' Top is stored in X and Left in Y. MainWindow_Initialized reads them back the same way,
         ' so both places must change together.
-        Dim tmpTopLeft As New System.Drawing.Point(Top, Left)
-        My.Settings.TopLeft = tmpTopLeft
+        My.Settings.TopLeft = New System.Drawing.Point(Top, Left)
         My.Settings.Width = Width
         My.Settings.Height = Height
         My.Settings.Save()
@@ -101,8 +100,7 @@ Partial Public Class MainWindow
 
         DoAddMessageToLogView("Starting Pipe Server")
 
-        Dim tmpVersion As Version = System.Reflection.Assembly.GetExecutingAssembly.GetName.Version
-        DoAddMessageToLogView("DebugBar version " & tmpVersion.ToString)
+        DoAddMessageToLogView("DebugBar version " & System.Reflection.Assembly.GetExecutingAssembly.GetName.Version.ToString)
 
         ' The writer must exist before IDBE is created, since IDBE is given it.
         mDebugger = New IDBE(mLogFile)
@@ -175,7 +173,7 @@ Partial Public Class MainWindow
 
 #Region "Messages form IDBE"
     Private Sub DoAddMessageToLogView(strResponse As String)
-        Dim tmpNewIndex As Integer = lstLog.Items.Add(strResponse)
+        lstLog.Items.Add(strResponse)
         lstLog.ScrollIntoView(strResponse)
     End Sub
 

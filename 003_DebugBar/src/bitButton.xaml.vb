@@ -45,8 +45,6 @@ Partial Public Class bitButton
     ''' BitStateChangedEvent, so its handlers read the new state.
     ''' </summary>
     Private Sub On_MouseLeftButtonUp(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs)
-
-        Dim index As Integer = sender.Position            ' Get the index of the object that was clicked.
         Me.State = If(Me.State = States.eFalse, States.eTrue, States.eFalse)
         RaiseEvent BitStateChangedEvent()
 
