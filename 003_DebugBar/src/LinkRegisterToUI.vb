@@ -1,5 +1,5 @@
 ''' <summary>
-''' Class to hold the infromation which links a register bank to the User Interface
+''' Class to hold the information which links a register bank to the User Interface
 ''' </summary>
 ''' <remarks></remarks>
 Public Class LinkRegisterToUI

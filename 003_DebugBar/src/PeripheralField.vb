@@ -16,7 +16,7 @@ Public Class PeripheralField
     Public Delegate Sub OnValueChangedEventHandler(ByRef theField As PeripheralField, theValue As UInt32)
     Public Event OnValueChanged As OnValueChangedEventHandler
 
-    ' Implement notificaiton for INotifyPropertyChanged
+    ' Implement notification for INotifyPropertyChanged
     Public Event PropertyChanged As Global.System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
 #End Region
 

@@ -2,8 +2,9 @@ Imports System.ComponentModel
 Imports System.Windows.Input
 
 ''' <summary>
-''' One CPU register: its name and its value, shown in hex and, with showBits, as bit buttons. Values from the target come in through Value, which marks the register as changed
-''' when it differs; an edit by the user goes out as UpdateTargetRegister.
+''' One CPU register: its name and its value, shown in hex and, with showBits, as bit buttons.
+''' Values from the target come in through Value, which marks the register as changed when it
+''' differs; an edit by the user goes out as UpdateTargetRegister.
 ''' </summary>
 Partial Public Class register32Bit
     Implements INotifyPropertyChanged
