@@ -191,7 +191,8 @@ Public Class ioRegister
         gridTemp.Children.Add(oDisplayField.displayObject)
 
         ' A field that runs past bit 0 of this row is trimmed to the columns left in the row, so
-        ' the control stays over its own top bits.
+        ' the control stays over its own top bits and never reaches column 8, which holds the
+        ' bit-range label.
         If (fieldWidth + gridColumn) > 8 Then
 
             fieldWidth = 8 - gridColumn
@@ -201,10 +202,6 @@ Public Class ioRegister
         Grid.SetColumn(oDisplayField.displayObject, gridColumn)
         Grid.SetRow(oDisplayField.displayObject, 0)
 
-        ' Spans are capped at the eight bit columns; column 8 holds the bit-range label.
-        If fieldWidth > 8 Then
-            fieldWidth = 8
-        End If
         Grid.SetColumnSpan(oDisplayField.displayObject, fieldWidth)
 
         If gridTemp.Visibility = Visibility.Collapsed Then
