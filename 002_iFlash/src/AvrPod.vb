@@ -151,7 +151,8 @@ Public Class AvrPod
 
     Private Function LoadFuseBytes(theFuses As Fuses) As Boolean
         If mTarget Is Nothing Then Return Fail(eErrors.IDBE_PodNotConnected)
-        Dim theBytes As Byte() = mTarget.Read(FuseMemory(theFuses), 0, mTarget.Size(FuseMemory(theFuses)))
+        Dim theMemory As SimulatedPod.MemoryTypes = FuseMemory(theFuses)
+        Dim theBytes As Byte() = mTarget.Read(theMemory, 0, mTarget.Size(theMemory))
         theFuses.FuseByteCount = CUInt(theBytes.Length)
         For i As Integer = 0 To theBytes.Length - 1
             theFuses.FuseByte(CUInt(i)) = theBytes(i)
